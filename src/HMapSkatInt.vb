@@ -472,21 +472,21 @@ Public Class HMapSkatInt
                 If SkatID > 0 AndAlso DwgBlockNameFilter.Length > 0 Then
                     Select Case SkatObjType
                         Case SkatIntType.Bfst
-                            If ("," & BlSearchNames.Bfst & ",").IndexOf("," & DwgBlockNameFilter.ToUpper & "'") < 0 Then
-                                ' Every filter adds its upper-case name and its _SW variant.
-                                ' "vt_vz_a" adds "VT_VZ_A,VT_VZ_A_SW".
+                            If ("," & BlSearchNames.Bfst & ",").IndexOf("," & DwgBlockNameFilter.ToUpper & ",") < 0 Then
+                                ' A filter not yet in the list adds its upper-case name and its
+                                ' _SW variant. "vt_vz_a" adds "VT_VZ_A,VT_VZ_A_SW".
                                 BlSearchNames.Bfst &= "," & DwgBlockNameFilter.ToUpper & "," & DwgBlockNameFilter.ToUpper & "_SW"
                                 ' Appending to an empty list leaves a leading comma, which is
                                 ' removed here.
                                 If BlSearchNames.Bfst.StartsWith(",") Then BlSearchNames.Bfst = Mid(BlSearchNames.Bfst, 2)
                             End If
                         Case SkatIntType.Betr
-                            If ("," & BlSearchNames.Betr & ",").IndexOf("," & DwgBlockNameFilter.ToUpper & "'") < 0 Then
+                            If ("," & BlSearchNames.Betr & ",").IndexOf("," & DwgBlockNameFilter.ToUpper & ",") < 0 Then
                                 BlSearchNames.Betr &= "," & DwgBlockNameFilter.ToUpper & "," & DwgBlockNameFilter.ToUpper & "_SW"
                                 If BlSearchNames.Betr.StartsWith(",") Then BlSearchNames.Betr = Mid(BlSearchNames.Betr, 2)
                             End If
                         Case SkatIntType.Vz
-                            If ("," & BlSearchNames.Vz & ",").IndexOf("," & DwgBlockNameFilter.ToUpper & "'") < 0 Then
+                            If ("," & BlSearchNames.Vz & ",").IndexOf("," & DwgBlockNameFilter.ToUpper & ",") < 0 Then
                                 BlSearchNames.Vz &= "," & DwgBlockNameFilter.ToUpper & "," & DwgBlockNameFilter.ToUpper & "_SW"
                                 If BlSearchNames.Vz.StartsWith(",") Then BlSearchNames.Vz = Mid(BlSearchNames.Vz, 2)
                                 If DwgBlockName_ZoneEndExists Then
@@ -495,7 +495,7 @@ Public Class HMapSkatInt
                                     If BlSearchNames.Vz.StartsWith(",") Then BlSearchNames.Vz = Mid(BlSearchNames.Vz, 2)
                                 End If
                                 If DwgBlocknameBackGround.Trim.Length > 0 Then
-                                    If ("," & BlSearchNames.VzBackGround & ",").IndexOf("," & DwgBlocknameBackGround.ToUpper & "'") < 0 Then
+                                    If ("," & BlSearchNames.VzBackGround & ",").IndexOf("," & DwgBlocknameBackGround.ToUpper & ",") < 0 Then
                                         BlSearchNames.VzBackGround &= _
                                                 "," & DwgBlocknameBackGround.ToUpper & "," & DwgBlocknameBackGround.ToUpper & "_SW"
                                         If BlSearchNames.VzBackGround.StartsWith(",") Then BlSearchNames.VzBackGround = Mid(BlSearchNames.VzBackGround, 2)
@@ -514,7 +514,7 @@ Public Class HMapSkatInt
 
                             End If
                         Case SkatIntType.BMPoint
-                            If ("," & BlSearchNames.BMPoint & ",").IndexOf("," & DwgBlockNameFilter.ToUpper & "'") < 0 Then
+                            If ("," & BlSearchNames.BMPoint & ",").IndexOf("," & DwgBlockNameFilter.ToUpper & ",") < 0 Then
                                 BlSearchNames.BMPoint &= "," & DwgBlockNameFilter.ToUpper & "," & DwgBlockNameFilter.ToUpper & "_SW"
                                 If BlSearchNames.BMPoint.StartsWith(",") Then BlSearchNames.BMPoint = Mid(BlSearchNames.BMPoint, 2)
                             End If
@@ -1070,7 +1070,7 @@ Public Class HMapSkatInt
                     ByRef GroupBlockname As String, ByRef VzBlRef As BlockReference, ByRef GroupBlRef As BlockReference, _
                     ByRef GroupBlRef_ZoneEnd As BlockReference, _
                     Optional ByVal GroupID As Integer = -1, Optional ByVal setZoneEnd As Boolean = False) As BlockReference
-                Return drawGroupBlRef2(AcadDoc, TrAct, ModSp, GroupBlockname, VzBlRef, GroupBlRef, GroupBlRef_ZoneEnd, Nothing, GroupID, False)
+                Return drawGroupBlRef2(AcadDoc, TrAct, ModSp, GroupBlockname, VzBlRef, GroupBlRef, GroupBlRef_ZoneEnd, Nothing, GroupID, setZoneEnd)
             End Function
 
             ''' <summary>
