@@ -22,7 +22,7 @@ Module Program
     End Function
 
     ''' <summary>A block of Width x Height centred on its origin, with attribute definitions below it.</summary>
-    Sub DefineBlock(ByVal Tr As Transaction, ByVal Blocks As BlockTable, ByVal Name As String, ByVal Width As Double, ByVal Height As Double, ByVal ParamArray Tags() As String)
+    Sub DefineBlock(ByVal Blocks As BlockTable, ByVal Name As String, ByVal Width As Double, ByVal Height As Double, ByVal ParamArray Tags() As String)
         Dim Def As New BlockTableRecord With {.Name = Name}
         Blocks.Add(Def)
         Dim Corners() As Point3d = {New Point3d(-Width / 2, -Height / 2, 0), New Point3d(Width / 2, -Height / 2, 0), New Point3d(Width / 2, Height / 2, 0), New Point3d(-Width / 2, Height / 2, 0)}
@@ -72,12 +72,12 @@ Module Program
         Using Tr As Transaction = Doc.TransactionManager.StartTransaction()
             Dim Blocks As BlockTable = CType(Tr.GetObject(Doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
             Dim SignTags() As String = {"TXT1", "TXT10", "TXT11", "TXT12", "TXT13", "TXT14", "TXT15", "TXT16", "TXT17", "TXT18", "TXT19", "TXT2", "TXT3", "TXT4", "TXT5", "VZID"}
-            DefineBlock(Tr, Blocks, "VT_VZ_274", 10, 10, SignTags)
-            DefineBlock(Tr, Blocks, "VT_VZ_274_SW", 10, 10, SignTags)
-            DefineBlock(Tr, Blocks, "VT_VZ_VZ00_BACKGROUND", 1, 1, "VZHANDLE")
-            DefineBlock(Tr, Blocks, "VT_VZ_VZ00_GROUP", 1, 1, "GROUP")
-            DefineBlock(Tr, Blocks, "VT_VZ_VZ00_GROUP_SW", 1, 1, "GROUP")
-            DefineBlock(Tr, Blocks, "VT_VZ_VZ00_GROUP_ZONEEND", 1, 1)
+            DefineBlock(Blocks, "VT_VZ_274", 10, 10, SignTags)
+            DefineBlock(Blocks, "VT_VZ_274_SW", 10, 10, SignTags)
+            DefineBlock(Blocks, "VT_VZ_VZ00_BACKGROUND", 1, 1, "VZHANDLE")
+            DefineBlock(Blocks, "VT_VZ_VZ00_GROUP", 1, 1, "GROUP")
+            DefineBlock(Blocks, "VT_VZ_VZ00_GROUP_SW", 1, 1, "GROUP")
+            DefineBlock(Blocks, "VT_VZ_VZ00_GROUP_ZONEEND", 1, 1)
             Dim ModSp As BlockTableRecord = CType(Tr.GetObject(Blocks(BlockTableRecord.ModelSpace), OpenMode.ForWrite), BlockTableRecord)
             Dim Layers As LayerTable = CType(Tr.GetObject(Doc.Database.LayerTableId, OpenMode.ForWrite), LayerTable)
 
