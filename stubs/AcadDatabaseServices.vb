@@ -426,8 +426,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Next
                 For Each Att As AttributeReference In AttributeCollection.Items
                     If Att.TextString.Length > 0 Then
-                        Points.Add(Att.GeometricExtents.MinPoint)
-                        Points.Add(Att.GeometricExtents.MaxPoint)
+                        Dim AttExt As Extents3d = Att.GeometricExtents
+                        Points.Add(AttExt.MinPoint)
+                        Points.Add(AttExt.MaxPoint)
                     End If
                 Next
                 Return Extents3d.FromPoints(Points)
