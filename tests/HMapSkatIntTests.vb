@@ -2,6 +2,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.HMap.HMapVerkDB.HMapSkatInt
 Imports TORTERIO.HMap.HMapVerkDB.HMapSkatInt.BlNames
+Imports TORTERIO.TORTERIOAcadConn
 Imports TORTERIO.TORTERIOTools
 
 ''' <summary>
@@ -304,7 +305,7 @@ Public Class HMapSkatIntTests
             Dim SignB As BlockReference = Dwg.Insert("VT_VZ_A", New Point3d(30, 0, 0))
             Dim ZoneEnd As BlockReference = Nothing
             Dim Group As BlockReference = BlInsDefItem.drawGroupBlRef2(Dwg.Doc, Dwg.Tr, Dwg.ModSp, "VT_VZ_VZ00_GROUP", SignA, Nothing, ZoneEnd, New Skat.Vsch With {.Vsch_status = 1}, -1, True)
-            Assert.Equal("VT_VZ_VZ00_GROUP_SW", CType(Dwg.Tr.GetObject(Group.BlockTableRecord, OpenMode.ForRead), BlockTableRecord).Name)
+            Assert.Equal("VT_VZ_VZ00_GROUP_SW", TORTERIOAcTools.getBlockName(Dwg.Tr, Group, False))
             AssertPoint(Point3d.Origin, Group.Position)
             AssertScale(New Scale3d(10.1, 10.1, 1.01), Group.ScaleFactors)
             Assert.Equal("", Dwg.Att(Group, "GROUP"))
@@ -340,7 +341,7 @@ Public Class HMapSkatIntTests
             Dim Sign As BlockReference = Dwg.Insert("VT_VZ_A", New Point3d(7, 8, 0))
             Dim ZoneEnd As BlockReference = Nothing
             Dim Group As BlockReference = BlInsDefItem.drawGroupBlRef(Dwg.Doc, Dwg.Tr, Dwg.ModSp, "VT_VZ_VZ00_GROUP", Sign, Nothing, ZoneEnd, 2, True)
-            Assert.Equal("VT_VZ_VZ00_GROUP", CType(Dwg.Tr.GetObject(Group.BlockTableRecord, OpenMode.ForRead), BlockTableRecord).Name)
+            Assert.Equal("VT_VZ_VZ00_GROUP", TORTERIOAcTools.getBlockName(Dwg.Tr, Group, False))
             Assert.NotNull(ZoneEnd)
             AssertPoint(Group.Position, ZoneEnd.Position)
         End Using
