@@ -860,7 +860,7 @@ Public Class HMapSkatInt
                                     ' ">>" in that piece is not kept.
                                     If RValueStr2.ToUpper Like "$BLNAME$*" Then
                                         Dim BlName As String = TORTERIOAcTools.getBlockName(TrAct, BlRef, False).ToUpper
-                                        Dim BlNameArray() As String = RValueStr2.ToUpper.Split(CChar("$"))
+                                        Dim BlNameArray() As String = RValueStr2.ToUpper.Split("$"c)
                                         Dim RStrOther As String = ""
                                         If BlNameArray.GetUpperBound(0) >= 2 AndAlso Not BlName.IndexOf(BlNameArray(2).ToUpper) < 0 Then
                                             RStrOther = TORTERIOString.TORTERIO_StringPart(BlName.ToUpper, 1, BlNameArray(2).ToUpper)
@@ -883,7 +883,7 @@ Public Class HMapSkatInt
                                         ' ignoring case. IFNOTEND does the opposite. Otherwise the
                                         ' piece keeps its raw "TAG>>" text.
                                         If Not (RValueStr2.ToUpper.IndexOf("$IF") < 0) Then
-                                            Dim AttNameArray() As String = RValueStr2.ToUpper.Split(CChar("$"))
+                                            Dim AttNameArray() As String = RValueStr2.ToUpper.Split("$"c)
                                             Dim AttValue As String = ""
                                             If Not AttNameArray.GetUpperBound(0) < 0 Then
                                                 AttValue = TORTERIOAcTools.BlockRefGetAttValue(TrAct, BlRef.AttributeCollection, AttNameArray(0).Trim)
@@ -1211,7 +1211,7 @@ Public Class HMapSkatInt
                                     ' the status suffix that a new group may have received.
                                     Dim BlockFullname As String = TORTERIOAcTools.BlockNameToFullName(TrAct, AcadDoc, GroupBlockname & "_ZoneEnd", HMapVerkDBMain.getHMapVerkehrSymbPaths(), True)
                                     Dim NBlockID As ObjectId = TORTERIOAcTools.BlockRefInsert(TrAct, AcadDoc, ModSp, BlockFullname, _
-                                            New Point3d(0.0, 0.0, 0.0), BlRef.LayerId, New Scale3d(1.0, 1.0, 1.0), 0.0, True, TORTERIOMessaging.MsgTypes.AllGlobalErrMsg)
+                                            Point3d.Origin, BlRef.LayerId, New Scale3d(1.0, 1.0, 1.0), 0.0, True, TORTERIOMessaging.MsgTypes.AllGlobalErrMsg)
                                     If NBlockID.IsValid Then
                                         Dim BlNewZE As BlockReference = CType(TORTERIOAcTools.getObjectByObjectID(TrAct, NBlockID, OpenMode.ForWrite), BlockReference)
                                         ' The ZoneEnd block is inserted at the origin at unit
