@@ -4,7 +4,6 @@ Imports TORTERIO.TORTERIOAcadConn
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
-Imports Autodesk.AutoCAD.EditorInput
 
 Public Class HMapSkatInt
     Const DllPath As String = "<TORTERIOAcadAppsPath>\HMapSkatIntNET\skatcad.dll"
